@@ -10,8 +10,8 @@ Imports System.IO
 
 Friend Class QAfile
     ''' <summary>
-    ''' Keys are the count before each add ("0", "1", ...), but the numeric Item lookups below go by
-    ''' the collection's 1-based position, not by these keys.
+    ''' Keys are the count before each add ("0", "1", ...); the numeric Item lookups below go by
+    ''' the collection's 1-based position, which is one more than the 0-based index in seq.
     ''' </summary>
     Dim c As New Collection() 'Collection of basepairs from ABI file
     Dim seq As String         'Continuous string of base pairs for searching of ROI
@@ -87,9 +87,9 @@ Friend Class QAfile
             hi.BaseRefSequence = ROI
             ' A second aligner holds the reverse complement so that a read from the opposite
             ' strand can also match.
-            hr.BaseRefSequence = ReverseCompSpace(ROI)
+            hr.BaseRefSequence = Homology.ReverseComp(ROI)
             hi.Footprint(seq, ROI, False)
-            hr.Footprint(seq, ReverseCompSpace(ROI), False)
+            hr.Footprint(seq, Homology.ReverseComp(ROI), False)
             ' The forward match must score strictly higher; on a tie the reverse alignment wins
             ' and bReverse is set.
             If hi.Score > hr.Score Then
@@ -135,10 +135,10 @@ Friend Class QAfile
             phredT = 0.0 'find the new total Phred score of aligned sequence
 
             'goal - find average phred
-            ReDim Scores(l)
-            ' Runs from ROIPoint through ROIPoint + l inclusive, visiting l + 1 positions, which
-            ' matches ReDim Scores(l); x is still 0 from its declaration.
-            For i = ROIPoint To ROIPoint + l
+            ReDim Scores(l - 1)
+            ' Visits the l matched bases, 1-based positions ROIPoint + 1 through ROIPoint + l; x is
+            ' still 0 from its declaration.
+            For i = ROIPoint + 1 To ROIPoint + l
                 phredT = phredT + CType(c.Item(i), BasePair).Score
                 Scores(x) = CType(c.Item(i), BasePair).Score
                 x += 1
@@ -170,9 +170,9 @@ Friend Class QAfile
 
         Catch ex As Exception
         End Try
-        ' Keeps only the text after the last backslash, or the whole name if there is none. This
+        ' Keeps only the text after the last path separator, or the whole name if there is none. This
         ' runs even when the steps above failed.
-        sfilename = sfilename.Substring(sfilename.LastIndexOf("\") + 1)
+        sfilename = sfilename.Substring(sfilename.LastIndexOf(Path.DirectorySeparatorChar) + 1)
     End Sub
     Public ReadOnly Property Reverse() As Boolean
         Get

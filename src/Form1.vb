@@ -66,7 +66,7 @@ Public Class Form1
         If dir = "" Then Return
         If dir = "Cancel" Then Return
         ' Cuts the path back to its folder, e.g. "C:\runs\a.phd.1" becomes "C:\runs".
-        dir = dir.Substring(0, dir.LastIndexOf("\"))
+        dir = dir.Substring(0, dir.LastIndexOf(Path.DirectorySeparatorChar))
         Dim c As New Collection
         Dim fs1 As String
         Dim cnt As Integer
@@ -102,7 +102,7 @@ Public Class Form1
         Array.Sort(fs)
 
         'screen the directory then switch
-        lblDir.Text = dir.Substring(dir.LastIndexOf("\") + 1)
+        lblDir.Text = dir.Substring(dir.LastIndexOf(Path.DirectorySeparatorChar) + 1)
         btnSeq.Enabled = True
 
     End Sub
@@ -167,7 +167,7 @@ Public Class Form1
             End If
         End If
 
-        lblSOI.Text = fs.Substring(fs.LastIndexOf("\") + 1)
+        lblSOI.Text = fs.Substring(fs.LastIndexOf(Path.DirectorySeparatorChar) + 1)
         btnGo.Enabled = True
     End Sub
 
