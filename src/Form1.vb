@@ -252,7 +252,7 @@ Public Class Form1
                 Next
             End If
         Catch ex As Exception
-
+            MsgBox("An error occured writing the file: " & fs & vbCrLf & "Is it open in another program?", MsgBoxStyle.Information, "Error writing the file")
         Finally
             ' Close flushes the buffered lines; wr is Nothing if opening failed, and the inner
             ' Try absorbs that.

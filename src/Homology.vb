@@ -47,7 +47,7 @@ Public Class Homology
     ''' Alternative reference text supplied through BaseRefSequence. Footprint slices the output
     ''' reference from it only when its length equals the reference's length.
     ''' </summary>
-    Private sRefCG As String
+    Private sRefCG As String = ""
     Private sQuery As String
     Private lQuery As Integer
     Private lRef As Integer
@@ -970,11 +970,11 @@ Public Class Homology
             If distt = 1 Then
                 best = partpath2(0, 0)
             Else
-                For index = 0 To partpath2.GetUpperBound(0)
+                For index = 0 To partpath2.GetUpperBound(1)
                     key = 0
                     For Each current In horses
 
-                        If current.Offset = partpath2(index, 1) Then
+                        If current.Offset = partpath2(1, index) Then
 
                             key = key + current.Length
 
@@ -987,8 +987,7 @@ Public Class Homology
 
                 key = 0
 
-                For index = 0 To partpath2.GetUpperBound(0)
-                    key = 0
+                For index = 0 To partpath2.GetUpperBound(1)
                     If partpath2(1, index) > key Then
                         key = partpath2(1, index)
                         best = partpath2(0, index)

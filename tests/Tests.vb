@@ -244,6 +244,15 @@ Module Tests
         Check(lines(0) = QAfile.TerseTitle AndAlso lines(1).StartsWith("True" & vbTab & "fwd.phd.1" & vbTab) AndAlso lines(3).StartsWith("True" & vbTab & "rev.phd.1"), "terse rows")
         Check(lines(4) = QAfile.VerboseTitle AndAlso lines(5).EndsWith(vbTab & "False") AndAlso lines(6) = "Query: " & Region AndAlso lines(8) = "Ref  : " & Region, "verbose rows")
         Check(lines.Length = 4 + 1 + 3 * 4, lines.Length & " lines")
+
+        ' A file that another program holds open is reported, not taken as saved.
+        Dim titles As New List(Of String)
+        Using held As New FileStream(out, FileMode.Open, FileAccess.Read, FileShare.None)
+            answers.Enqueue(Pick(out))
+            answers.Enqueue(Dismiss(titles))
+            f.btnExport.PerformClick()
+        End Using
+        Check(String.Join(",", titles) = "Error writing the file", "held file: " & String.Join(",", titles))
         f.Close()
     End Sub
 
@@ -289,6 +298,16 @@ Module Tests
         h.Footprint(Flank1 & Region.Remove(20, 1) & Flank2, Region, False)
         Dim q As String = h.AlignedQuerySeq.Substring(0, 40)
         Check(q.Replace(" ", "") = Region.Remove(20, 1) AndAlso q.IndexOf(" ") >= 19 AndAlso q.IndexOf(" ") <= 20 AndAlso h.AlignedRefSeq = Region, "gap: " & h.AlignedQuerySeq)
+        ' Two 15-base copies of the region's start tie for the longest node; the first copy's
+        ' diagonal also holds the region's end, so the alignment is anchored there.
+        Dim other As String = StrReverse(Homology.ReverseComp(Region.Substring(15, 12)))
+        Dim read As String = Region.Substring(0, 15) & other & Region.Substring(27) & "TTTT" & Region.Substring(0, 15) & other
+        h.Footprint(read, Region, False)
+        Check(h.AlignedRefSeq.Replace(" ", "") = Region, "tie: " & h.AlignedRefSeq)
+        ' With reverseQuery on a new instance, the reverse-complemented region is found.
+        h = New Homology(10, 3)
+        h.Footprint(Flank1 & Homology.ReverseComp(Region) & Flank2, Region, True)
+        Check(h.AlignedRefSeq.Trim = Region AndAlso h.Score > 1, "reverse: " & h.AlignedRefSeq & " " & h.AlignedQuerySeq)
     End Sub
 
     Sub ReverseCompRules()
