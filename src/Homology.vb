@@ -153,7 +153,6 @@ Public Class Homology
     ''' </summary>
     Public Sub Homolog(ByVal querySeq As String, ByVal refSeq As String, ByVal reverseRef As Boolean)
 
-        Dim i, j As Integer
         Dim angles(1) As String
         'both sequences submitted for homology
 
@@ -241,9 +240,6 @@ Public Class Homology
 
                     cQuery = sQuery.ToCharArray
 
-                    j = 0
-                    i = 0
-
                     CreateMatrix()
                     ' A best cell at index 0 on either side means nothing more can be traced, so
                     ' the whole remaining tails are appended unaligned.
@@ -258,7 +254,7 @@ Public Class Homology
                     End If
 
                 End If
-            Loop Until iMaxRQ(0) = j Or iMaxRQ(1) = i
+            Loop Until iMaxRQ(0) = 0 Or iMaxRQ(1) = 0
         End If
         ' Shrinks both tables so a long alignment does not keep its large arrays alive on the
         ' object.
@@ -691,7 +687,7 @@ Public Class Homology
     ''' stay Nothing, which callers compare equal to "".
     ''' </summary>
     Private Function MoveBack() As String()
-        Dim i, j As Integer
+        Dim j As Integer
         Dim curr As Integer
         Dim max(1) As String
 
@@ -1601,8 +1597,6 @@ Public Class Homology
 
         Dim F As Integer
         Dim arrSeq() As Char
-        Dim revString As String
-        Dim strSeq() As String
 
         arrSeq = forwardSequence.ToCharArray
 
@@ -1630,13 +1624,7 @@ Public Class Homology
 
         arrSeq.Reverse(arrSeq)
 
-
-        ' Builds the result from the reversed character array. Concatenating a single-element
-        ' array returns that element.
-        strSeq = New String() {New String(arrSeq)}
-        revString = String.Concat(strSeq)
-
-        Return revString
+        Return New String(arrSeq)
 
     End Function
 
