@@ -5,7 +5,6 @@
 ' alignment, sums scores over the match, and sets the pass flags. The read-only properties only
 ' report fields the constructor filled. Terse and Verbose format these fields as tab-separated
 ' rows under the matching shared title rows.
-Imports Microsoft.VisualBasic.Collection
 Imports System.IO
 
 Friend Class QAfile
@@ -166,7 +165,7 @@ Friend Class QAfile
                 aveWorst = aveWorst + Scores(x)
                 x += 1
             Loop While x <= 9
-            aveWorst = aveWorst / (x)
+            aveWorst = aveWorst / x
 
         Catch ex As Exception
         End Try

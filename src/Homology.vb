@@ -1146,7 +1146,7 @@ Public Class Homology
                 loc = loc.Substring(0, loc.Length - 1)
             End If
 
-            fromRev = loc.Split(CChar(":"))
+            fromRev = loc.Split(":"c)
 
             ' An empty path means no segment chain was found, so both answers are emptied and
             ' Score keeps its previous value.
@@ -1160,11 +1160,11 @@ Public Class Homology
             Do
                 tempstring = ""
 
-                fromRev = loc.Split(CChar(":"))
+                fromRev = loc.Split(":"c)
 
                 ' Split gives an empty first element because loc starts with a colon. tpath
                 ' therefore holds elements 1 onward.
-                tpath = New Integer((fromRev.GetUpperBound(0) - 1)) {}
+                tpath = New Integer(fromRev.GetUpperBound(0) - 1) {}
 
                 For index = 1 To fromRev.GetUpperBound(0)
                     tpath(index - 1) = CInt(fromRev(index))
@@ -1260,7 +1260,7 @@ Public Class Homology
                 ' Drops segments whose query span is shorter than iWord after trimming. With iWord
                 ' 6, a span of 10 to 15 is dropped and 10 to 16 is kept. Column 0 of partpath2
                 ' stays all zero.
-                If ((partpath(1, index) - partpath(0, index)) >= iWord) Then
+                If (partpath(1, index) - partpath(0, index)) >= iWord Then
 
                     i += 1
 
@@ -1324,13 +1324,13 @@ Public Class Homology
                     ' the rest of the query. Each emitted segment's length is added to iScore.
                     If (path2(0, index) + (path2(1, index) - path2(0, index))) > sQuery.Length Then
 
-                        fseq = sQuery.Substring((path2(0, index)))
+                        fseq = sQuery.Substring(path2(0, index))
                         iScore += fseq.Length
 
                     Else
 
-                        fseq = sQuery.Substring((path2(0, index)), _
-                            (path2(1, index) - path2(0, index))) 'consensus seq
+                        fseq = sQuery.Substring(path2(0, index), _
+                            path2(1, index) - path2(0, index)) 'consensus seq
                         iScore += fseq.Length
 
                     End If
@@ -1339,11 +1339,11 @@ Public Class Homology
                     If (path2(2, index) + (path2(3, index) - path2(2, index))) > sRef.Length Then
 
                         'only true when using  two sequences of unequal length, or when path(2,index) < 0
-                        aseq = tcg.Substring((path2(2, index)))
+                        aseq = tcg.Substring(path2(2, index))
 
                     Else
-                        aseq = tcg.Substring((path2(2, index)), _
-                            (path2(3, index) - (path2(2, index)))) 'consensus seq
+                        aseq = tcg.Substring(path2(2, index), _
+                            path2(3, index) - path2(2, index)) 'consensus seq
 
                     End If
 
@@ -1354,11 +1354,11 @@ Public Class Homology
 
                         If (path2(1, index) < path2(0, index + 1)) Then
 
-                            tempseq = sQuery.Substring(path2(1, index), (path2(0, index + 1) - path2(1, index)))
+                            tempseq = sQuery.Substring(path2(1, index), path2(0, index + 1) - path2(1, index))
                         End If
 
                         If (path2(3, index) < path2(2, index + 1)) Then
-                            tempcg = tcg.Substring((path2(3, index)), ((path2(2, index + 1)) - (path2(3, index))))
+                            tempcg = tcg.Substring(path2(3, index), path2(2, index + 1) - path2(3, index))
                         End If
 
                     Else
@@ -1515,7 +1515,7 @@ Public Class Homology
 
                 ' At the second net mismatch, the start moves back in by one, so the segment keeps
                 ' the first mismatch and drops the second.
-                If trunstart = (2) Then
+                If trunstart = 2 Then
                     I += 1
                     cut += 1
                     extended = True
@@ -1560,7 +1560,7 @@ Public Class Homology
                     trunstart += 1
                 End If
 
-                If trunstart = (2) Then
+                If trunstart = 2 Then
 
                     C -= 1
                     cutref -= 1
