@@ -167,12 +167,12 @@ Public Class Homology
 
         cQuery = sQuery.ToCharArray
 
-        ' With reverseRef, only the reference character array is reversed, and the parameterless
-        ' SeqRev complements the query array. The strings sRef and sQuery stay unchanged and are
+        ' With reverseRef, only the reference character array is reversed, and ComplementQuery
+        ' complements the query array. The strings sRef and sQuery stay unchanged and are
         ' used later for the fallbacks and for the tail substrings.
         If reverseRef = True Then
             cRef.Reverse(cRef)
-            SeqRev()
+            ComplementQuery()
         End If
 
         If lRef = 0 Or lQuery = 0 Then
@@ -264,7 +264,7 @@ Public Class Homology
     End Sub
 
     'complement of query sequence
-    Private Sub SeqRev()
+    Private Sub ComplementQuery()
         ' Complements the query array in place, using the base and IUPAC ambiguity pairs. N, S and
         ' W fall into empty cases and stay as they are, as do lowercase letters and any other
         ' character.
@@ -297,10 +297,10 @@ Public Class Homology
     End Sub
 
     ''' <summary>
-    ''' Same complement as the parameterless SeqRev, applied to the reference array. The Boolean
-    ''' argument is not read and only picks this overload. Spaces are left as they are.
+    ''' Same complement as ComplementQuery, applied to the reference array. Spaces are left as
+    ''' they are.
     ''' </summary>
-    Private Sub SeqRev(ByVal Other As Boolean)
+    Private Sub ComplementRef()
         Dim i As Integer
 
         For i = 0 To cRef.GetUpperBound(0)
@@ -850,7 +850,7 @@ Public Class Homology
                 ' because the word search below works on the sRef string. sRefCG is flipped the
                 ' same way so it stays position-matched with sRef.
                 cRef.Reverse(cRef)
-                SeqRev(True)
+                ComplementRef()
                 sRef = New String(cRef)
                 sRefCG = ReverseComp(sRefCG)
             End If
