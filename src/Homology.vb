@@ -153,7 +153,7 @@ Public Class Homology
     ''' </summary>
     Public Sub Homolog(ByVal querySeq As String, ByVal refSeq As String, ByVal reverseRef As Boolean)
 
-        Dim angles(1) As String
+        Dim trace(1) As String
         'both sequences submitted for homology
 
 
@@ -190,10 +190,10 @@ Public Class Homology
             CreateMatrix()
             ' MoveBack returns only the part of the alignment before the best cell. The loop below
             ' appends the rest.
-            angles = MoveBack()
+            trace = MoveBack()
 
-            answerQ = angles(0)
-            answerR = angles(1)
+            answerQ = trace(0)
+            answerR = trace(1)
 
             ' An empty trace means the best cell was at (0,0). The raw strings are then returned
             ' and the shorter one is padded with spaces. For example, lRef 8 and lQuery 5 add 3
@@ -247,10 +247,10 @@ Public Class Homology
                         answerQ += sQuery
                         answerR += sRef
                     Else
-                        angles = MoveBack()
+                        trace = MoveBack()
 
-                        answerQ += angles(0)
-                        answerR += angles(1)
+                        answerQ += trace(0)
+                        answerR += trace(1)
                     End If
 
                 End If
@@ -333,7 +333,7 @@ Public Class Homology
 
     Private Sub CreateMatrix() 'this is where the scoring happens.
         Dim i, j As Integer
-        Dim x, y, mid, name, MaxM As Integer
+        Dim x, y, cellScore, MaxM As Integer
         ' Starts below any possible first cell. Cell (1,1) is max(0 + pair score, -2*iGap,
         ' -2*iGap), which is at least 0, so iMaxRQ is always set when both lengths are at least 1.
         MaxM = -1
@@ -374,29 +374,29 @@ Public Class Homology
                 ' The candidates are a diagonal match (previous diagonal plus the pair score), a
                 ' gap in the query (the cell above minus iGap) and a gap in the reference (the
                 ' cell to the left minus iGap). The largest one wins.
-                name = Matrix(j, i) + Similarity(j + 1, i + 1)
+                cellScore = Matrix(j, i) + Similarity(j + 1, i + 1)
                 y = Matrix(j + 1, i) - iGap
                 x = Matrix(j, i + 1) - iGap
 
-                If name < y Then
-                    name = y
+                If cellScore < y Then
+                    cellScore = y
                 End If
 
-                If name < x Then
-                    name = x
+                If cellScore < x Then
+                    cellScore = x
                 End If
 
                 ' Scores below -5*iGap jump down to -10*iGap. MoveBack treats that floor value as
                 ' a legal gap predecessor. With iGap 3, a score of -16 becomes -30, while -15 is
                 ' kept.
-                If name < -(iGap * 5) Then
-                    name = -(iGap * 10)
+                If cellScore < -(iGap * 5) Then
+                    cellScore = -(iGap * 10)
                 End If
 
-                Matrix(j + 1, i + 1) = name
+                Matrix(j + 1, i + 1) = cellScore
 
-                If MaxM < name Then
-                    MaxM = name
+                If MaxM < cellScore Then
+                    MaxM = cellScore
                     iMaxRQ(0) = j
                     iMaxRQ(1) = i
                 End If 'Is Matrix value the max
@@ -689,7 +689,7 @@ Public Class Homology
     Private Function MoveBack() As String()
         Dim j As Integer
         Dim curr As Integer
-        Dim max(1) As String
+        Dim trace(1) As String
 
         curr = iMaxRQ(1)
         j = iMaxRQ(0)
@@ -697,23 +697,23 @@ Public Class Homology
         Do
 
             If j = 0 And curr = 0 Then
-                max(0) = max(0)
+                trace(0) = trace(0)
 
             ElseIf j = 0 Then
 
                 ' On the top border, only query characters remain, so each one is paired with a
                 ' space.
                 curr = curr - 1
-                max(0) = cQuery(curr) & max(0)
-                max(1) = " " & max(1)
+                trace(0) = cQuery(curr) & trace(0)
+                trace(1) = " " & trace(1)
 
             ElseIf curr = 0 Then
 
                 ' On the left border, only reference characters remain, so each one is paired with
                 ' a space.
                 j = j - 1
-                max(0) = " " & max(0)
-                max(1) = cRef(j) & max(1)
+                trace(0) = " " & trace(0)
+                trace(1) = cRef(j) & trace(1)
 
             ElseIf Matrix(j, curr) - Similarity(j, curr) = Matrix(j - 1, curr - 1) Then
 
@@ -730,8 +730,8 @@ Public Class Homology
                     j = 0
                 End If
 
-                max(0) = cQuery(curr) & max(0)
-                max(1) = cRef(j) & max(1)
+                trace(0) = cQuery(curr) & trace(0)
+                trace(1) = cRef(j) & trace(1)
 
             ElseIf Matrix(j, curr) = Matrix(j - 1, curr) - iGap _
                 Or Matrix(j - 1, curr) = -(iGap * 10) Then
@@ -744,8 +744,8 @@ Public Class Homology
                     j = 0
                 End If
 
-                max(0) = " " & max(0)
-                max(1) = cRef(j) & max(1)
+                trace(0) = " " & trace(0)
+                trace(1) = cRef(j) & trace(1)
 
             ElseIf Matrix(j, curr) = Matrix(j, curr - 1) - iGap _
                 Or Matrix(j, curr - 1) = -(iGap * 10) Then
@@ -758,8 +758,8 @@ Public Class Homology
                     curr = 0
                 End If
 
-                max(0) = cQuery(curr) & max(0)
-                max(1) = " " & max(1)
+                trace(0) = cQuery(curr) & trace(0)
+                trace(1) = " " & trace(1)
 
             ElseIf j > curr Then
 
@@ -769,8 +769,8 @@ Public Class Homology
                 If j = -1 Then
                     j = 0
                 End If
-                max(0) = " " & max(0)
-                max(1) = cRef(j) & max(1)
+                trace(0) = " " & trace(0)
+                trace(1) = cRef(j) & trace(1)
 
             Else
 
@@ -778,15 +778,15 @@ Public Class Homology
                 If curr = -1 Then
                     curr = 0
                 End If
-                max(0) = cQuery(curr) & max(0)
-                max(1) = " " & max(1)
+                trace(0) = cQuery(curr) & trace(0)
+                trace(1) = " " & trace(1)
 
             End If
 
 
         Loop Until (curr = 0 And j = 0)
 
-        Return max
+        Return trace
 
     End Function
 
@@ -811,22 +811,22 @@ Public Class Homology
         Dim partpath(,) As Integer
         Dim path2(,) As Integer
         Dim partpath2(0, 1) As Integer
-        Dim flipped As Boolean
+        Dim settled As Boolean
         Dim BASeq As String = ""
         Dim bSeq As String = ""
         Dim tcg As String
         Dim current As GraphNode
         Dim trial, key As Integer
-        Dim horses As New Collection
+        Dim nodes As New Collection
         Dim tpath() As Integer
         Dim best As Integer
         Dim tempnode As GraphNode
         Dim loc As String
-        Dim distt As Integer
+        Dim ties As Integer
         Dim top As Integer
-        Dim forbet As Integer
-        Dim greater As Integer
-        Dim fromRev() As String
+        Dim cost As Integer
+        Dim leastDistance As Integer
+        Dim pathKeys() As String
         Dim tempstring As String
         Dim err, ex As Exception
         Dim i As Integer
@@ -856,16 +856,16 @@ Public Class Homology
             End If
 
             ' Key 0 is a zero-size node at the origin and key 1 is a node at both sequence ends.
-            ' Each key doubles as the node's Collection key string, so horses.Item(k.ToString)
+            ' Each key doubles as the node's Collection key string, so nodes.Item(k.ToString)
             ' finds it. The arguments follow the order Extend uses: ref start, ref end, query
             ' start, query end.
             current = New GraphNode(0, 0, 0, 0)
-            current.Key = horses.Count
-            horses.Add(current, current.Key.ToString)
+            current.Key = nodes.Count
+            nodes.Add(current, current.Key.ToString)
 
             current = New GraphNode(lRef, lRef, lQuery, lQuery)
-            current.Key = horses.Count
-            horses.Add(current, current.Key.ToString)
+            current.Key = nodes.Count
+            nodes.Add(current, current.Key.ToString)
 
 
             ' Slides a window of iWord query characters from each start position. A query shorter
@@ -924,8 +924,8 @@ Public Class Homology
                                 result(2, index) = .RefStart
                                 result(3, index) = .RefEnd
                             End With
-                            current.Key = horses.Count
-                            horses.Add(current, current.Key.ToString)
+                            current.Key = nodes.Count
+                            nodes.Add(current, current.Key.ToString)
                         End If
                     Else
                         redo = False
@@ -936,14 +936,14 @@ Public Class Homology
 
             key = -1
 
-            For Each current In horses
+            For Each current In nodes
 
-                ' Collects the key and Offset of every node with the greatest Length. distt counts
+                ' Collects the key and Offset of every node with the greatest Length. ties counts
                 ' how many nodes tie.
                 If key < current.Length Then
 
                     key = current.Length
-                    distt = 1
+                    ties = 1
                     ReDim partpath2(1, 0)
 
                     partpath2(0, 0) = current.Key
@@ -951,24 +951,24 @@ Public Class Homology
 
                 ElseIf key = current.Length Then
 
-                    ReDim Preserve partpath2(1, distt)
+                    ReDim Preserve partpath2(1, ties)
 
-                    partpath2(0, distt) = current.Key
-                    partpath2(1, distt) = current.Offset
+                    partpath2(0, ties) = current.Key
+                    partpath2(1, ties) = current.Offset
 
-                    distt += 1
+                    ties += 1
                 End If
 
             Next
 
 
             ' A single longest node becomes the anchor that both searches grow outwards from.
-            If distt = 1 Then
+            If ties = 1 Then
                 best = partpath2(0, 0)
             Else
                 For index = 0 To partpath2.GetUpperBound(1)
                     key = 0
-                    For Each current In horses
+                    For Each current In nodes
 
                         If current.Offset = partpath2(1, index) Then
 
@@ -996,15 +996,15 @@ Public Class Homology
             ' every node that lies after the current one on both axes, then steps to the unvisited
             ' node with the least Distance. It stops after a round that relaxes nothing. Visited
             ' keys are appended to loc as ":key:".
-            tempnode = horses.Item(best.ToString)
+            tempnode = nodes.Item(best.ToString)
             tempnode.Distance = 0
             loc = ":"
-            flipped = True
+            settled = True
             Do
-                flipped = True
+                settled = True
                 top = tempnode.Key
 
-                For Each current In horses
+                For Each current In nodes
                     ' Nodes not strictly past the current node on both sequences are marked as in
                     ' the tree, which removes them from later rounds.
                     If current.RefEnd > tempnode.RefEnd AndAlso current.Queryend > tempnode.Queryend Then
@@ -1012,12 +1012,12 @@ Public Class Homology
                             ' The edge cost comes from DistanceNodeNode2, given the word size. A
                             ' node keeps the smaller of its current Distance and the path through
                             ' the current node.
-                            forbet = tempnode.DistanceNodeNode2(current, iWord)
+                            cost = tempnode.DistanceNodeNode2(current, iWord)
 
-                            If current.Distance > (forbet + tempnode.Distance) Then
-                                current.Distance = forbet + tempnode.Distance
+                            If current.Distance > (cost + tempnode.Distance) Then
+                                current.Distance = cost + tempnode.Distance
                                 current.PreviousNode = tempnode.Key
-                                flipped = False
+                                settled = False
 
                             End If
                         End If
@@ -1027,11 +1027,11 @@ Public Class Homology
                     End If
                 Next
 
-                greater = Int32.MaxValue
+                leastDistance = Int32.MaxValue
 
-                For Each current In horses
-                    If current.IsInTree = False AndAlso current.Distance < greater Then
-                        greater = current.Distance
+                For Each current In nodes
+                    If current.IsInTree = False AndAlso current.Distance < leastDistance Then
+                        leastDistance = current.Distance
                         tempnode.NextNode = current.Key
                     End If
                 Next
@@ -1060,29 +1060,29 @@ Public Class Homology
                     tempnode.NextNode = 0
                 End If
 
-                tempnode = horses.Item(tempnode.NextNode.ToString)
+                tempnode = nodes.Item(tempnode.NextNode.ToString)
                 tempnode.IsInTree = True
                 tempnode.PreviousNode = top 'so you can work backwards if you need to
 
                 If loc.IndexOf(":" & tempnode.Key.ToString & ":") = -1 Then
                     loc = loc & ":" & tempnode.Key.ToString & ":"
                 End If
-            Loop Until flipped = True
+            Loop Until settled = True
 
             ' Clears the visited marks so the backward search can revisit nodes that the forward
             ' search excluded.
-            For Each current In horses
+            For Each current In nodes
                 current.IsInTree = False
             Next
 
-            tempnode = horses.Item(best.ToString)
+            tempnode = nodes.Item(best.ToString)
             tempnode.IsInTree = True
 
             Do
 
                 top = tempnode.Key
-                flipped = True
-                For Each current In horses
+                settled = True
+                For Each current In nodes
 
                     ' Mirrors the forward search. Candidates lie before the current node on both
                     ' axes, costs come from DistanceNode2Node, and keys are prepended to loc so it
@@ -1090,11 +1090,11 @@ Public Class Homology
                     If current.RefStart < tempnode.RefStart And current.QueryStart < tempnode.QueryStart Then
                         If current.IsInTree = False Then
 
-                            forbet = tempnode.DistanceNode2Node(current, iWord)
-                            If current.Distance > (forbet + tempnode.Distance) Then
-                                current.Distance = forbet + tempnode.Distance
+                            cost = tempnode.DistanceNode2Node(current, iWord)
+                            If current.Distance > (cost + tempnode.Distance) Then
+                                current.Distance = cost + tempnode.Distance
                                 current.NextNode = tempnode.Key
-                                flipped = False
+                                settled = False
                             End If
                         End If
                     Else
@@ -1106,13 +1106,13 @@ Public Class Homology
 
                 ' The anchor moves back only when this round relaxed something. Otherwise the loop
                 ' ends without choosing a predecessor.
-                If flipped = False Then
+                If settled = False Then
 
-                    greater = Int32.MaxValue
+                    leastDistance = Int32.MaxValue
 
-                    For Each current In horses
-                        If current.IsInTree = False AndAlso current.Distance < greater Then
-                            greater = current.Distance
+                    For Each current In nodes
+                        If current.IsInTree = False AndAlso current.Distance < leastDistance Then
+                            leastDistance = current.Distance
                             tempnode.PreviousNode = current.Key
 
                         End If
@@ -1123,7 +1123,7 @@ Public Class Homology
 
                     End If
 
-                    tempnode = horses.Item(tempnode.PreviousNode.ToString)
+                    tempnode = nodes.Item(tempnode.PreviousNode.ToString)
                     tempnode.IsInTree = True
                     tempnode.NextNode = top
 
@@ -1132,7 +1132,7 @@ Public Class Homology
                     End If
 
                 End If
-            Loop Until flipped = True
+            Loop Until settled = True
 
             ' Collapses the doubled colons left by concatenation. For example, "::3::5:" becomes
             ' ":3:5:". A trailing ":0:" for the origin node is then dropped, and so is the final
@@ -1146,7 +1146,7 @@ Public Class Homology
                 loc = loc.Substring(0, loc.Length - 1)
             End If
 
-            fromRev = loc.Split(":"c)
+            pathKeys = loc.Split(":"c)
 
             ' An empty path means no segment chain was found, so both answers are emptied and
             ' Score keeps its previous value.
@@ -1160,14 +1160,14 @@ Public Class Homology
             Do
                 tempstring = ""
 
-                fromRev = loc.Split(":"c)
+                pathKeys = loc.Split(":"c)
 
                 ' Split gives an empty first element because loc starts with a colon. tpath
                 ' therefore holds elements 1 onward.
-                tpath = New Integer(fromRev.GetUpperBound(0) - 1) {}
+                tpath = New Integer(pathKeys.GetUpperBound(0) - 1) {}
 
-                For index = 1 To fromRev.GetUpperBound(0)
-                    tpath(index - 1) = CInt(fromRev(index))
+                For index = 1 To pathKeys.GetUpperBound(0)
+                    tpath(index - 1) = CInt(pathKeys(index))
 
                 Next
 
@@ -1177,8 +1177,8 @@ Public Class Homology
                     ' Each pass rebuilds tpath from loc and drops a key when the node after it
                     ' contains it (InMe) or when it ends at (0,0). Passes repeat until one removes
                     ' nothing, and the last key is never removed.
-                    tempnode = horses.Item(tpath(index - 1).ToString)
-                    current = horses.Item(tpath(index).ToString)
+                    tempnode = nodes.Item(tpath(index - 1).ToString)
+                    current = nodes.Item(tpath(index).ToString)
 
                     If current.InMe(tempnode) Then
                         tempstring = ":" & tpath(index - 1).ToString & ":"
@@ -1199,7 +1199,7 @@ Public Class Homology
             partpath = New Integer(3, tpath.GetUpperBound(0) + 1) {}
 
             For index = 0 To tpath.GetUpperBound(0)
-                tempnode = horses.Item(tpath(index).ToString)
+                tempnode = nodes.Item(tpath(index).ToString)
 
                 partpath(0, index + 1) = tempnode.QueryStart
                 partpath(1, index + 1) = tempnode.Queryend
@@ -1274,7 +1274,7 @@ Public Class Homology
                     partpath2(3, i) = partpath(3, index) + 1
 
                 Else
-                    flipped = False
+                    settled = False
                 End If
 
             Next
@@ -1302,7 +1302,7 @@ Public Class Homology
             Next
 
             path2 = partpath2
-            Dim answer22 As New Homology
+            Dim gapAligner As New Homology
 
             ' The output reference is cut from sRefCG only when it matches sRef in length.
             ' Otherwise the searched reference itself is used, and the bounds checks below against
@@ -1386,14 +1386,14 @@ Public Class Homology
 
                         If Not (tempseq.Trim = "" Or tempcg.Trim = "") Then
 
-                            answer22.Clear()
+                            gapAligner.Clear()
                             ' Both gaps hold real bases, so they are aligned with the fresh
                             ' Homology instance. This avoids overwriting this object's own fields.
                             ' Trailing padding is trimmed, and the shorter result is padded back
                             ' to equal length.
-                            answer22.Homolog(tempseq.Trim, tempcg.Trim, False)
-                            tempseq = answer22.AlignedQuerySeq.TrimEnd
-                            tempcg = answer22.AlignedRefSeq.TrimEnd
+                            gapAligner.Homolog(tempseq.Trim, tempcg.Trim, False)
+                            tempseq = gapAligner.AlignedQuerySeq.TrimEnd
+                            tempcg = gapAligner.AlignedRefSeq.TrimEnd
 
                             If tempseq.Length <> tempcg.Length Then
 
@@ -1483,7 +1483,7 @@ Public Class Homology
         Dim I, C, cut As Integer
         Dim extended As Boolean
         Dim cutref As Integer
-        Dim trunstart As Integer = 0
+        Dim netMismatch As Integer = 0
 
         ' cutref starts just past the word on the reference, and C starts just past it on the
         ' query.
@@ -1508,21 +1508,21 @@ Public Class Homology
                 ' fourth step.
                 If ScorePair(cQuery(I), cRef(cut)) = 10 Then
 
-                    trunstart -= 1
+                    netMismatch -= 1
                 Else
-                    trunstart += 1
+                    netMismatch += 1
                 End If
 
                 ' At the second net mismatch, the start moves back in by one, so the segment keeps
                 ' the first mismatch and drops the second.
-                If trunstart = 2 Then
+                If netMismatch = 2 Then
                     I += 1
                     cut += 1
                     extended = True
                     Exit For
 
-                ElseIf trunstart = -1 Then
-                    trunstart = 0
+                ElseIf netMismatch = -1 Then
+                    netMismatch = 0
 
                 End If
 
@@ -1543,7 +1543,7 @@ Public Class Homology
 
 
 
-        trunstart = 0
+        netMismatch = 0
 
         ' Right extension. Running out of reference exits with cutref equal to the reference
         ' length. At the second net mismatch, both ends step back by one.
@@ -1555,20 +1555,20 @@ Public Class Homology
             Else
 
                 If ScorePair(cQuery(C), cRef(cutref)) = 10 Then
-                    trunstart -= 1
+                    netMismatch -= 1
                 Else
-                    trunstart += 1
+                    netMismatch += 1
                 End If
 
-                If trunstart = 2 Then
+                If netMismatch = 2 Then
 
                     C -= 1
                     cutref -= 1
                     extended = False
                     Exit For
 
-                ElseIf trunstart = -1 Then
-                    trunstart = 0
+                ElseIf netMismatch = -1 Then
+                    netMismatch = 0
                 End If
 
                 cutref += 1
