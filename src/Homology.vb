@@ -697,7 +697,6 @@ Public Class Homology
         Do
 
             If j = 0 And curr = 0 Then
-                trace(0) = trace(0)
 
             ElseIf j = 0 Then
 
