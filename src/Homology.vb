@@ -171,7 +171,7 @@ Public Class Homology
         ' complements the query array. The strings sRef and sQuery stay unchanged and are
         ' used later for the fallbacks and for the tail substrings.
         If reverseRef = True Then
-            cRef.Reverse(cRef)
+            Array.Reverse(cRef)
             ComplementQuery()
         End If
 
@@ -848,7 +848,7 @@ Public Class Homology
                 ' Reverses and complements the reference array, then rebuilds sRef from it,
                 ' because the word search below works on the sRef string. sRefCG is flipped the
                 ' same way so it stays position-matched with sRef.
-                cRef.Reverse(cRef)
+                Array.Reverse(cRef)
                 ComplementRef()
                 sRef = New String(cRef)
                 sRefCG = ReverseComp(sRefCG)
@@ -1621,7 +1621,7 @@ Public Class Homology
 
         Next
 
-        arrSeq.Reverse(arrSeq)
+        Array.Reverse(arrSeq)
 
         Return New String(arrSeq)
 
