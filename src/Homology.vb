@@ -1272,8 +1272,6 @@ Public Class Homology
                     partpath2(2, i) = partpath(2, index)
                     partpath2(3, i) = partpath(3, index) + 1
 
-                Else
-                    settled = False
                 End If
 
             Next
