@@ -1,7 +1,8 @@
 ' One segment of a Footprint alignment: a stretch of the reference and of the query on one
-' diagonal, with exclusive ends. Homology.Extend builds one from each word hit, and
-' Homology.Footprint chains them by a shortest-distance search that keeps its state in Key,
-' Distance, PreviousNode, NextNode and IsInTree.
+' diagonal, ending on its last pair, or one past it where the reference ran out.
+' Homology.Extend builds one from each word hit, and Homology.Footprint chains them by a
+' shortest-distance search that keeps its state in Key, Distance, PreviousNode, NextNode and
+' IsInTree.
 Friend Class GraphNode
     Dim iRefStart, iRefEnd, iQueryStart, iQueryEnd As Integer
     Public Key As Integer

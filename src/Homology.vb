@@ -1578,6 +1578,13 @@ Public Class Homology
             extended = False
         End If
 
+        ' Running out of query leaves both ends one past the last pair compared, so they step
+        ' back onto it, as at a mismatch.
+        If C > cQuery.GetUpperBound(0) Then
+            C -= 1
+            cutref -= 1
+        End If
+
         ' With default settings, a clean 6-base hit at query 10 and ref 30 that mismatches at once
         ' on both sides ends with I = 10, cut = 30, C = 16 and cutref = 36.
         Return New GraphNode(cut, cutref, I, C)

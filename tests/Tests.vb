@@ -149,13 +149,15 @@ Module Tests
         Return f
     End Function
 
-    ' A Form1 after Folder, Sequence and Analyse (cut-off 20) on three reads: the region
-    ' forward, the region reverse-complemented, and no region.
+    ' A Form1 after Folder, Sequence and Analyse (cut-off 20) on four reads: the region
+    ' forward, the region reverse-complemented, no region, and a read that ends 30 bases into
+    ' the region.
     Function Analysed() As Form1
         Dim d As String = NewFolder("analyse")
         WritePhd(d, "fwd.phd.1", Flank1 & Region & Flank2)
         WritePhd(d, "none.phd.1", Flank1 & Flank2)
         WritePhd(d, "rev.phd.1", Flank1 & Homology.ReverseComp(Region) & Flank2)
+        WritePhd(d, "tail.phd.1", Flank1 & Region.Substring(0, 30))
         File.WriteAllText(Path.Combine(d, "region.txt"), ">region" & vbLf & Region & vbLf)
         Dim f As Form1 = NewForm()
         answers.Enqueue(Pick(Path.Combine(d, "fwd.phd.1")))
@@ -209,10 +211,13 @@ Module Tests
             rows.Add(q.Verbose.Split(ControlChars.Cr)(0))
         Next
         Dim mf As String = Mean(80, 40).ToString
-        Check(rows(0) = "True" & vbTab & "fwd.phd.1" & vbTab & "True" & vbTab & "True" & vbTab & "40" & vbTab & "40" & vbTab & mf & vbTab & mf & vbTab & Math.Round(AveWorst(80)) & vbTab & "False", rows(0))
+        Check(rows(0) = "True" & vbTab & "fwd.phd.1" & vbTab & "True" & vbTab & "True" & vbTab & "40" & vbTab & "40" & vbTab & mf & vbTab & mf & vbTab & Math.Round(AveWorst(80, 40)) & vbTab & "False", rows(0))
         Check(rows(1).StartsWith("False" & vbTab & "none.phd.1" & vbTab & "False" & vbTab & "False"), rows(1))
         Check(rows(2).StartsWith("True" & vbTab & "rev.phd.1" & vbTab & "True" & vbTab & "True" & vbTab & "40" & vbTab & "40") AndAlso rows(2).EndsWith(vbTab & "True"), rows(2))
-        Check(f.lblGo.Text = "number of files = 3" AndAlso f.btnExport.Enabled, f.lblGo.Text)
+        ' The read that ends inside the region is scored over its 30 matched bases.
+        Dim total As Integer = Enumerable.Range(80, 30).Sum(Function(i) ScoreAt(i))
+        Check(rows(3) = "False" & vbTab & "tail.phd.1" & vbTab & "True" & vbTab & "False" & vbTab & "40" & vbTab & "30" & vbTab & Mean(80, 30) & vbTab & CSng(Math.Round(total / 40, 1)) & vbTab & Math.Round(AveWorst(80, 30)) & vbTab & "False", rows(3))
+        Check(f.lblGo.Text = "number of files = 4" AndAlso f.btnExport.Enabled, f.lblGo.Text)
 
         ' Cancelling the cut-off keeps the earlier results.
         Dim before As Object = Field(f, "cSeq")
@@ -222,10 +227,10 @@ Module Tests
         f.Close()
     End Sub
 
-    ' The average of the 10 lowest scores among the 40 bases from start.
-    Function AveWorst(ByVal start As Integer) As Single
+    ' The average of the 10 lowest scores among the length bases from start.
+    Function AveWorst(ByVal start As Integer, ByVal length As Integer) As Single
         Dim s As New List(Of Integer)
-        For i As Integer = start To start + 39
+        For i As Integer = start To start + length - 1
             s.Add(ScoreAt(i))
         Next
         s.Sort()
@@ -242,8 +247,9 @@ Module Tests
         f.btnExport.PerformClick()
         Dim lines() As String = File.ReadAllLines(out)
         Check(lines(0) = QAfile.TerseTitle AndAlso lines(1).StartsWith("True" & vbTab & "fwd.phd.1" & vbTab) AndAlso lines(3).StartsWith("True" & vbTab & "rev.phd.1"), "terse rows")
-        Check(lines(4) = QAfile.VerboseTitle AndAlso lines(5).EndsWith(vbTab & "False") AndAlso lines(6) = "Query: " & Region AndAlso lines(8) = "Ref  : " & Region, "verbose rows")
-        Check(lines.Length = 4 + 1 + 3 * 4, lines.Length & " lines")
+        Check(lines(5) = QAfile.VerboseTitle AndAlso lines(6).EndsWith(vbTab & "False") AndAlso lines(7) = "Query: " & Region AndAlso lines(9) = "Ref  : " & Region, "verbose rows")
+        Check(lines(19) = "Query: " & Region.Substring(0, 30) AndAlso lines(21) = "Ref  : " & Region.Substring(0, 30), "verbose tail rows")
+        Check(lines.Length = 5 + 1 + 4 * 4, lines.Length & " lines")
 
         ' A file that another program holds open is reported, not taken as saved.
         Dim titles As New List(Of String)
@@ -282,7 +288,7 @@ Module Tests
         Dim m As Single = Mean(80, 40)
         Dim atCutoff As New QAfile(file, Region, m)
         Check(atCutoff.Terse.StartsWith("True" & vbTab & "a.phd.1" & vbTab & "True" & vbTab & "True"), "average equal to the cut-off fails")
-        Check(atCutoff.Terse.EndsWith(vbTab & Math.Round(AveWorst(80))), "worst 10 average")
+        Check(atCutoff.Terse.EndsWith(vbTab & Math.Round(AveWorst(80, 40))), "worst 10 average")
         Check(New QAfile(file, Region, m + 0.1F).Terse.StartsWith("False" & vbTab & "a.phd.1" & vbTab & "False" & vbTab & "True"), "average below the cut-off passes")
         ' The read holds only the last 25 bases of the region.
         file = WritePhd(d, "b.phd.1", Region.Substring(15) & Flank2)
