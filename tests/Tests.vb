@@ -133,13 +133,18 @@ Module Tests
         Return file
     End Function
 
-    ' The true mean of the scores of read positions start to start + length - 1.
-    Function Mean(ByVal start As Integer, ByVal length As Integer) As Single
-        Dim total As Integer
+    ' The total of the scores of read positions start to start + length - 1.
+    Function Total(ByVal start As Integer, ByVal length As Integer) As Integer
+        Dim sum As Integer
         For i As Integer = start To start + length - 1
-            total += ScoreAt(i)
+            sum += ScoreAt(i)
         Next
-        Return CSng(Math.Round(total / length, 1))
+        Return sum
+    End Function
+
+    ' The true mean of those scores.
+    Function Mean(ByVal start As Integer, ByVal length As Integer) As Single
+        Return CSng(Math.Round(Total(start, length) / length, 1))
     End Function
 
     Function NewForm() As Form1
@@ -215,8 +220,7 @@ Module Tests
         Check(rows(1).StartsWith("False" & vbTab & "none.phd.1" & vbTab & "False" & vbTab & "False"), rows(1))
         Check(rows(2).StartsWith("True" & vbTab & "rev.phd.1" & vbTab & "True" & vbTab & "True" & vbTab & "40" & vbTab & "40") AndAlso rows(2).EndsWith(vbTab & "True"), rows(2))
         ' The read that ends inside the region is scored over its 30 matched bases.
-        Dim total As Integer = Enumerable.Range(80, 30).Sum(Function(i) ScoreAt(i))
-        Check(rows(3) = "False" & vbTab & "tail.phd.1" & vbTab & "True" & vbTab & "False" & vbTab & "40" & vbTab & "30" & vbTab & Mean(80, 30) & vbTab & CSng(Math.Round(total / 40, 1)) & vbTab & Math.Round(AveWorst(80, 30)) & vbTab & "False", rows(3))
+        Check(rows(3) = "False" & vbTab & "tail.phd.1" & vbTab & "True" & vbTab & "False" & vbTab & "40" & vbTab & "30" & vbTab & Mean(80, 30) & vbTab & CSng(Math.Round(Total(80, 30) / 40, 1)) & vbTab & Math.Round(AveWorst(80, 30)) & vbTab & "False", rows(3))
         Check(f.lblGo.Text = "number of files = 4" AndAlso f.btnExport.Enabled, f.lblGo.Text)
 
         ' Cancelling the cut-off keeps the earlier results.
